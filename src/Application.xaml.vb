@@ -103,7 +103,7 @@ Class Application
         GaldeLio.Common6.UI.TelerikMethods.SetTheme(If(My.Settings.DarkTheme = True, Common6.UI.TelerikMethods.ThemeEnum.ThemeDark, Common6.UI.TelerikMethods.ThemeEnum.ThemeLight), My.Application.Resources.MergedDictionaries)
 
         exitCode = AudioMonitorApplicationShared.StartupAudioMonitor()
-        If exitCode <> AudioMonitorApplicationShared.ExitCodesEnum.ExitCode_Success Then
+        If exitCode <> AudioMonitorApplicationShared.ExitCodesEnum.Ok Then
             ___BRDebug.ExitMethod2(, String.Format("Failed to startup {0}", exitCode.ToString))
 
             Shutdown(exitCode)
@@ -137,7 +137,7 @@ Class Application
 
             Catch ex As Exception
                 ___BRDebug.ReportError($"creating the settings file'{AudioMonitorApplicationShared.SettingsFilename}'", ex, AudioMonitorApplicationShared.CmdLineSilent, False)
-                Shutdown(AudioMonitorApplicationShared.ExitCodesEnum.ExitCode_FailedToLoadConfig)
+                Shutdown(AudioMonitorApplicationShared.ExitCodesEnum.SettingsFailed)
                 ___BRDebug.ExitMethod2(, "Failed to write default settings file")
                 Return
             End Try
@@ -153,7 +153,7 @@ Class Application
                 Dim x = AudioMonitorMethods.ShowSettings(My.Application.MainWindow, p.GetXml(True), True, True)
                 If x Is Nothing Then
                     ___BRDebug.ExitMethod2(, "User cancelled settings dialog")
-                    Shutdown(AudioMonitorApplicationShared.ExitCodesEnum.ExitCode_UserCancel)
+                    Shutdown(AudioMonitorApplicationShared.ExitCodesEnum.SettingsCancelled)
                     Exit Sub
                 End If
                 ___BRDebug.Append("Writing new settings to file")

@@ -42,6 +42,7 @@ Module AudioMonitorApplicationShared
       NoProfileSelected = 1
       SettingsLocationCreationFailed = 13
       SettingsFailed = 14
+      SettingsCancelled = 15
       AlreadyRunning = 99
    End Enum
 
