@@ -311,7 +311,7 @@ Class Application
     Private Async Sub Application_Exit(sender As Object, e As ExitEventArgs) Handles Me.[Exit]
         ___BRDebug.EnterMethod2(, $"Exit Code: {e.ApplicationExitCode}")
 
-        If _IsShutdown = False AndAlso e.ApplicationExitCode <> 99 AndAlso ExitInProgress = False Then
+        If _IsShutdown = False AndAlso e.ApplicationExitCode <> AudioMonitorApplicationShared.ExitCodesEnum.AlreadyRunning AndAlso ExitInProgress = False Then
             Await ShutdownApplicationAsync()
         End If
     End Sub
