@@ -29,8 +29,8 @@ Partial Friend Class AboutDialog
     ''' Returns the assembly's informational (product) version.
     ''' </summary>
     Public Function GetInformationalVersion(ByVal myAssembly As Assembly) As String
-        Dim AssemblyInfo As FileVersionInfo = FileVersionInfo.GetVersionInfo(myAssembly.Location)
-        Return AssemblyInfo.ProductVersion
+        Dim versionInfo As FileVersionInfo = FileVersionInfo.GetVersionInfo(myAssembly.Location)
+        Return versionInfo.ProductVersion
     End Function
 
 #Region "Assembly Attribute Accessors"
@@ -62,16 +62,16 @@ Partial Friend Class AboutDialog
         ' File build numbers above 17000 encode the build time: year offset times 1000 plus day of
         ' year. For example, 24123 means year 2000+24, day 123.
         If Info.FileBuildPart > 17000 Then
-            Dim bp As Integer = Info.FileBuildPart
+            Dim buildPart As Integer = Info.FileBuildPart
             ' The private part is hours times 100 plus minutes, so 1435 means 14:35.
-            Dim sp As Integer = Info.FilePrivatePart
+            Dim privatePart As Integer = Info.FilePrivatePart
             Try
-                Dim tmp As New DateTime(2000 + bp \ 1000, 1, 1)
-                tmp = tmp.AddDays(bp Mod 1000)
+                Dim tmp As New DateTime(2000 + buildPart \ 1000, 1, 1)
+                tmp = tmp.AddDays(buildPart Mod 1000)
                 ' Day of year is 1-based, so day 1 must add nothing to January 1.
                 tmp = tmp.AddDays(-1)
-                tmp = tmp.AddHours(sp \ 100)
-                Dim builtDate As DateTime = tmp.AddMinutes(sp Mod 100)
+                tmp = tmp.AddHours(privatePart \ 100)
+                Dim builtDate As DateTime = tmp.AddMinutes(privatePart Mod 100)
                 builtTextBlock.Text = String.Format(GeneralResources.Built0Text, builtDate.ToString())
             Catch ex As Exception
             End Try

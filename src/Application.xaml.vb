@@ -86,7 +86,7 @@ Class Application
 
         Dim exitCode As AudioMonitorApplicationShared.ExitCodesEnum
 
-        Dim p As AudioMonitorSettings
+        Dim settings As AudioMonitorSettings
         Dim srcFile As XDocument
 
         ___BRDebug.EnterMethod2()
@@ -114,7 +114,7 @@ Class Application
 
         ___BRDebug.Append($"Reading settings file '{AudioMonitorApplicationShared.SettingsFilename}'")
 
-        p = New AudioMonitorSettings
+        settings = New AudioMonitorSettings
 
         If Not File.Exists(AudioMonitorApplicationShared.SettingsFilename) Then
             Const basename As String = "Audio Monitor v5"
@@ -133,7 +133,7 @@ Class Application
 
                 ___BRDebug.Append("File not found, writing defaults")
 
-                File.WriteAllText(AudioMonitorApplicationShared.SettingsFilename, p.GetXml(True).ToString)
+                File.WriteAllText(AudioMonitorApplicationShared.SettingsFilename, settings.GetXml(True).ToString)
 
             Catch ex As Exception
                 ___BRDebug.ReportError($"creating the settings file'{AudioMonitorApplicationShared.SettingsFilename}'", ex, AudioMonitorApplicationShared.CmdLineSilent, False)
@@ -148,33 +148,33 @@ Class Application
 
             srcFile = XDocument.Load(AudioMonitorApplicationShared.SettingsFilename)
 
-            If Not p.SetXml(srcFile.Root) Then
+            If Not settings.SetXml(srcFile.Root) Then
                 ___BRDebug.Append("Settings not read, displaying settings dialog")
-                Dim x = AudioMonitorMethods.ShowSettings(My.Application.MainWindow, p.GetXml(True), True, True)
-                If x Is Nothing Then
+                Dim newSettings = AudioMonitorMethods.ShowSettings(My.Application.MainWindow, settings.GetXml(True), True, True)
+                If newSettings Is Nothing Then
                     ___BRDebug.ExitMethod2(, "User cancelled settings dialog")
                     Shutdown(AudioMonitorApplicationShared.ExitCodesEnum.SettingsCancelled)
                     Exit Sub
                 End If
                 ___BRDebug.Append("Writing new settings to file")
 
-                File.WriteAllText(AudioMonitorApplicationShared.SettingsFilename, x.ToString)
+                File.WriteAllText(AudioMonitorApplicationShared.SettingsFilename, newSettings.ToString)
 
-                p.SetXml(x)
+                settings.SetXml(newSettings)
             End If
 
-            Select Case p.Source.SourceType
+            Select Case settings.Source.SourceType
                 Case AudioMonitorSource.SourceTypeEnum.sourcetype_linein
-                    AudioMonitor = New AudioMonitorLineIn(p)
+                    AudioMonitor = New AudioMonitorLineIn(settings)
 
                 Case AudioMonitorSource.SourceTypeEnum.sourcetype_remotetcp
-                    AudioMonitor = New AudioMonitorRemoteTCP(p)
+                    AudioMonitor = New AudioMonitorRemoteTCP(settings)
 
                 Case AudioMonitorSource.SourceTypeEnum.sourcetype_loopbackcapture
-                    AudioMonitor = New AudioMonitorLoopbackCapture(p)
+                    AudioMonitor = New AudioMonitorLoopbackCapture(settings)
 
                 Case AudioMonitorSource.SourceTypeEnum.sourcetype_stream
-                    AudioMonitor = New AudioMonitorStream(p)
+                    AudioMonitor = New AudioMonitorStream(settings)
 
             End Select
         Catch ex As Exception
