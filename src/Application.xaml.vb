@@ -201,10 +201,9 @@ Class Application
         End If
 
         Dim referenceAssembly As String = Reflection.Assembly.GetEntryAssembly.ManifestModule.FullyQualifiedName
-        Dim appcastUrl As String = AM6_UPDATE_LOCATION
 
         Try
-            SparkleHandler = New SparkleUpdater(appcastUrl,
+            SparkleHandler = New SparkleUpdater(AM6_UPDATE_LOCATION,
             New DSAChecker(SecurityMode.UseIfPossible, Nothing, "NetSparkle_DSA.pub")
             ) With {
                 .Configuration = New SparkleBRRegistryConfiguration(Nothing)
@@ -262,8 +261,6 @@ Class Application
         If Not String.IsNullOrEmpty(url) Then
             Dim req As WebRequest
 
-            req = Nothing
-
             Try
                 req = WebRequest.Create(url)
 
@@ -289,7 +286,7 @@ Class Application
 
         _IsShutdown = True
 
-        If AudioMonitor Is Nothing = False Then
+        If AudioMonitor IsNot Nothing Then
             Await AudioMonitor.ShutdownAsync
             AudioMonitor = Nothing
         End If
